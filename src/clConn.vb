@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 
 Public Class clConn
     Inherits clGeral
-    Public Const strConexao As String = "data source=192.168.20.101\SQLEXPRESS;initial catalog=SegAuto;Integrated Security=false;User ID=link;Password=<password>"
+    Public strConexao As String = If(Environment.GetEnvironmentVariable("TELDAFEN_CONEXAO"), "data source=192.168.20.101\SQLEXPRESS;initial catalog=SegAuto;Integrated Security=false;User ID=link;Password=<password>")
     Public strInstrucao As String = String.Empty
     Public objConexao As New SqlClient.SqlConnection(strConexao)
 

@@ -14,7 +14,7 @@ Public Class clEmail
             Dim mail As New MailMessage(from, MailTo, subject, body)
 
             Try
-                Dim client As New SmtpClient("mail.company.example", 587)
+                Dim client As New SmtpClient(If(Environment.GetEnvironmentVariable("TELDAFEN_SMTP"), "mail.company.example"), 587)
                 client.Credentials = New NetworkCredential(usertx, passtx)
                 client.Send(mail)
             Catch ex As Exception
@@ -40,7 +40,7 @@ Public Class clEmail
         mail.IsBodyHtml = True
 
         Try
-            Dim client As New SmtpClient("mail.company.example", 587)
+            Dim client As New SmtpClient(If(Environment.GetEnvironmentVariable("TELDAFEN_SMTP"), "mail.company.example"), 587)
             client.Credentials = New NetworkCredential(usertx, passtx)
             client.Send(mail)
 
@@ -53,6 +53,21 @@ Public Class clEmail
 
     End Sub
     Sub montaEmail()
-
+        Dim objConn As New clConn
+        Dim objDataTable As DataTable = objConn.consultarFluxoEstacionamento()
+        Dim strHtml As String = "<table><tr>"
+        For Each objColuna As DataColumn In objDataTable.Columns
+            strHtml &= "<th>" & objColuna.ColumnName & "</th>"
+        Next
+        strHtml &= "</tr>"
+        For Each objLinha As DataRow In objDataTable.Rows
+            strHtml &= "<tr>"
+            For Each oValor In objLinha.ItemArray
+                strHtml &= "<td>" & oValor.ToString() & "</td>"
+            Next
+            strHtml &= "</tr>"
+        Next
+        strHtml &= "</table>"
+        SendMail("ti@company.example", "Fluxo do Estacionamento " & Date.Now.ToString("dd/MM/yyyy"), "ti@company.example", strHtml)
     End Sub
 End Class

@@ -1,0 +1,6 @@
+Module Principal
+    Sub Main()
+        Dim objEmail As New clEmail
+        objEmail.montaEmail()
+    End Sub
+End Module
