@@ -1,0 +1,1 @@
+CREATE TABLE movimento (MovDatEnt datetime NOT NULL, MovDatSai datetime NULL);
