@@ -1,4 +1,4 @@
-Module Principal
+Public Module Principal
     Sub Main()
         Dim objEmail As New clEmail
         objEmail.montaEmail()

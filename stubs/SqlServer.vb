@@ -1,5 +1,4 @@
-' Stand-in for SQL Server, not the real server: speaks just enough TDS for Mono's SqlClient
-' (prelogin, login, SQL batch) on 127.0.0.1 and hands each batch's SQL on to SQLite.
+' Stand-in for SQL Server, not the real server: just enough TDS for Mono's SqlClient; SQLite runs the SQL.
 Public Module SqlServer
     Private objBanco As SqliteConnection
 
@@ -14,29 +13,27 @@ Public Module SqlServer
         objBanco.Open()
         Dim objOuvinte As New TcpListener(IPAddress.Loopback, intPorta)
         objOuvinte.Start()
-        Dim objThread As New Thread(Sub()
-                                        Do
-                                            Dim objCliente = objOuvinte.AcceptTcpClient()
-                                            Dim objAtende As New Thread(Sub() Atender(objCliente.GetStream()))
-                                            objAtende.IsBackground = True
-                                            objAtende.Start()
-                                        Loop
-                                    End Sub)
-        objThread.IsBackground = True
+        Dim objThread As New Thread(Sub() Escutar(objOuvinte)) With {.IsBackground = True}
         objThread.Start()
         Return CType(objOuvinte.LocalEndpoint, IPEndPoint).Port
     End Function
 
+    Private Sub Escutar(objOuvinte As TcpListener)
+        Do
+            Dim objCliente = objOuvinte.AcceptTcpClient()
+            Dim objThread As New Thread(Sub() Atender(objCliente.GetStream())) With {.IsBackground = True}
+            objThread.Start()
+        Loop
+    End Sub
+
     Private Sub Atender(objStream As Stream)
-        Dim bCab(7) As Byte
+        Dim objEntrada As New BinaryReader(objStream)
         Try
             Do
-                Dim objMsg As New MemoryStream
+                Dim bCab() As Byte, objMsg As New List(Of Byte)
                 Do
-                    Ler(objStream, bCab)
-                    Dim bDados(bCab(2) * 256 + bCab(3) - 9) As Byte
-                    Ler(objStream, bDados)
-                    objMsg.Write(bDados, 0, bDados.Length)
+                    bCab = objEntrada.ReadBytes(8)
+                    objMsg.AddRange(objEntrada.ReadBytes(bCab(2) * 256 + bCab(3) - 8))
                 Loop Until (bCab(1) And 1) = 1
                 Dim objResp As New BinaryWriter(New MemoryStream)
                 Select Case bCab(0)
@@ -46,13 +43,12 @@ Public Module SqlServer
                         objResp.Write(New Byte() {&HAD, 10, 0, 1, &H74, 0, 0, 4, 0, 9, 0, 0, 0})
                         Done(objResp, 0, 0, 0)
                     Case 1
-                        Dim bSql = objMsg.ToArray()
-                        Dim intCab = BitConverter.ToInt32(bSql, 0)
-                        Executar(Encoding.Unicode.GetString(bSql, intCab, bSql.Length - intCab), objResp)
+                        Dim intCab = BitConverter.ToInt32(objMsg.ToArray(), 0)
+                        Executar(Encoding.Unicode.GetString(objMsg.ToArray(), intCab, objMsg.Count - intCab), objResp)
                 End Select
                 Enviar(objStream, CType(objResp.BaseStream, MemoryStream).ToArray())
             Loop
-        Catch ex As EndOfStreamException
+        Catch ex As Exception ' fim da conexao, ou SQL que o SQLite recusa
         End Try
     End Sub
 
@@ -66,14 +62,16 @@ Public Module SqlServer
                 objResp.Write(CByte(&H81))
                 objResp.Write(CShort(objLeitor.FieldCount))
                 For i = 0 To objLeitor.FieldCount - 1
-                    objResp.Write(New Byte() {0, 0, 0, 0, 1, 0, &HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34})
-                    Texto(objResp, objLeitor.GetName(i), True)
+                    objResp.Write(New Byte() {0, 0, 0, 0, 1, 0, &HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34, objLeitor.GetName(i).Length})
+                    objResp.Write(Encoding.Unicode.GetBytes(objLeitor.GetName(i)))
                 Next
                 Dim intLinhas = 0
                 Do While objLeitor.Read()
                     objResp.Write(CByte(&HD1))
                     For i = 0 To objLeitor.FieldCount - 1
-                        Texto(objResp, If(objLeitor.IsDBNull(i), Nothing, objLeitor.GetValue(i).ToString()), False)
+                        Dim strValor = objLeitor.GetValue(i).ToString()
+                        objResp.Write(CUShort(If(objLeitor.IsDBNull(i), &HFFFF, strValor.Length * 2)))
+                        objResp.Write(Encoding.Unicode.GetBytes(strValor))
                     Next
                     intLinhas += 1
                 Loop
@@ -82,31 +80,11 @@ Public Module SqlServer
         End SyncLock
     End Sub
 
-    Private Sub Texto(objResp As BinaryWriter, strTexto As String, bNome As Boolean)
-        If strTexto Is Nothing Then
-            objResp.Write(CUShort(&HFFFF))
-        ElseIf bNome Then
-            objResp.Write(CByte(strTexto.Length))
-        Else
-            objResp.Write(CShort(strTexto.Length * 2))
-        End If
-        If strTexto IsNot Nothing Then objResp.Write(Encoding.Unicode.GetBytes(strTexto))
-    End Sub
-
     Private Sub Done(objResp As BinaryWriter, intStatus As Short, intCmd As Short, lngLinhas As Long)
         objResp.Write(CByte(&HFD))
         objResp.Write(intStatus)
         objResp.Write(intCmd)
         objResp.Write(lngLinhas)
-    End Sub
-
-    Private Sub Ler(objStream As Stream, b() As Byte)
-        Dim n = 0
-        Do While n < b.Length
-            Dim r = objStream.Read(b, n, b.Length - n)
-            If r = 0 Then Throw New EndOfStreamException
-            n += r
-        Loop
     End Sub
 
     Private Sub Enviar(objStream As Stream, b() As Byte)
