@@ -34,10 +34,13 @@ Public Class clConn
         objCommand.CommandText = strInstrucao
         objCommand.Connection = objConexao
         objConexao.Open()
-        Dim objAdapter As SqlDataAdapter = New SqlDataAdapter(objCommand)
-        objAdapter.Fill(objDataset)
-        objDataTable = objDataset.Tables(0)
-        objConexao.Close()
+        Try
+            Dim objAdapter As SqlDataAdapter = New SqlDataAdapter(objCommand)
+            objAdapter.Fill(objDataset)
+            objDataTable = objDataset.Tables(0)
+        Finally
+            objConexao.Close()
+        End Try
         Return objDataTable
 
     End Function

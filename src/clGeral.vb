@@ -66,6 +66,7 @@ Public Class clGeral
                 sbText.Append(objReader.ReadLine + "|")
                 intFile = intFile + 1
             Loop
+            objReader.Close()
             ReDim strArray(intFile)
             intFile = 0
             objReader = New System.IO.StreamReader(Source)
@@ -73,6 +74,7 @@ Public Class clGeral
                 strArray(intFile) = objReader.ReadLine()
                 intFile = intFile + 1
             Loop
+            objReader.Close()
             readerArr = strArray
             reader = sbText.ToString()
         Else

@@ -4,7 +4,6 @@ Public Module SqlServer
 
     Sub Main(args() As String)
         Iniciar(args(0), args(1))
-        Console.WriteLine("SQL Server stand-in on 127.0.0.1:" & args(0))
         Thread.Sleep(Timeout.Infinite)
     End Sub
 
@@ -48,17 +47,13 @@ Public Module SqlServer
                 End Select
                 Enviar(objStream, CType(objResp.BaseStream, MemoryStream).ToArray())
             Loop
-        Catch ex As Exception ' fim da conexao, ou SQL que o SQLite recusa
+        Catch ex As Exception
         End Try
     End Sub
 
     Private Sub Executar(strSql As String, objResp As BinaryWriter)
         SyncLock objBanco
             Using objLeitor = New SqliteCommand(strSql, objBanco).ExecuteReader()
-                If objLeitor.FieldCount = 0 Then
-                    Done(objResp, &H10, 0, objLeitor.RecordsAffected)
-                    Return
-                End If
                 objResp.Write(CByte(&H81))
                 objResp.Write(CShort(objLeitor.FieldCount))
                 For i = 0 To objLeitor.FieldCount - 1

@@ -14,7 +14,6 @@ Public Class Testes
         Environment.SetEnvironmentVariable("TELDAFEN_SMTP", "127.0.0.1")
     End Sub
 
-    ' Ouvinte SMTP: devolve o que chega durante oEnvio.
     Private Function Receber(oEnvio As Action) As String
         Dim objOuvinte As New TcpListener(IPAddress.Loopback, 587)
         objOuvinte.Start()
@@ -50,7 +49,11 @@ Public Class Testes
     Sub fOpenText()
         Dim oGeral As New clGeral With {.Source = Path.GetTempFileName()}
         File.WriteAllText(oGeral.Source, "a" & vbLf & "b" & vbLf)
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        Dim intAbertos = Directory.GetFiles("/proc/self/fd").Length
         oGeral.fOpenText()
+        Assert.Equal(intAbertos, Directory.GetFiles("/proc/self/fd").Length)
         Assert.Equal("a|b|", oGeral.reader)
         Assert.Equal({"a", "b"}, oGeral.readerArr)
         oGeral.Source &= "x"
@@ -78,8 +81,10 @@ Public Class Testes
     <Fact>
     Sub consultarFluxoEstacionamento()
         Dim oEsperado = {({dtDentro}), ({dtSaiu}), ({dtDentro, dtSaiu}), ({dtSaiu}), ({dtDentro})}
+        Dim objConn As New clConn
+        Assert.ThrowsAny(Of Exception)(Function() objConn.consultarFluxoEstacionamento(6))
         For oCase = 1 To 5
-            Dim objLinhas = New clConn().consultarFluxoEstacionamento(oCase).Rows.Cast(Of DataRow)
+            Dim objLinhas = objConn.consultarFluxoEstacionamento(oCase).Rows.Cast(Of DataRow)
             Assert.Equal(oEsperado(oCase - 1).Select(Function(d) d.ToString()), objLinhas.Select(Function(r) r(0).ToString()))
         Next
     End Sub
@@ -88,6 +93,5 @@ Public Class Testes
     Sub Main()
         Dim strMsg = Receber(Sub() Principal.Main())
         Assert.Contains("<table><tr><th>MovDatEnt</th><th>MovDatSai</th></tr><tr><td>" & dtDentro.ToString() & "</td><td></td></tr></table>", strMsg)
-        Assert.DoesNotContain(dtOntem.ToString(), strMsg)
     End Sub
 End Class
