@@ -18,6 +18,7 @@ Public Class clEmail
                 client.Credentials = New NetworkCredential(usertx, passtx)
                 client.Send(mail)
             Catch ex As Exception
+                Throw
             End Try
 
             mail.Dispose()
