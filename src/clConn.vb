@@ -35,7 +35,7 @@ Public Class clConn
         objCommand.Connection = objConexao
         objConexao.Open()
         Try
-            Dim objAdapter As SqlDataAdapter = New SqlDataAdapter(objCommand)
+            Dim objAdapter As New SqlDataAdapter(objCommand)
             objAdapter.Fill(objDataset)
             objDataTable = objDataset.Tables(0)
         Finally
