@@ -53,15 +53,12 @@ Public Class clGeral
     Public Sub fOpenText()
         Dim intFile As Integer = -1
 
-        Dim Source As String = mSource
-
-        Dim sbText = New StringBuilder
+        Dim sbText As New StringBuilder
 
         Dim strArray() As String
 
-        If System.IO.File.Exists(Source) Then
-            Dim objReader As System.IO.StreamReader
-            objReader = New System.IO.StreamReader(Source)
+        If File.Exists(Source) Then
+            Dim objReader As New StreamReader(Source)
             Do While objReader.Peek <> -1
                 sbText.Append(objReader.ReadLine + "|")
                 intFile = intFile + 1
@@ -69,7 +66,7 @@ Public Class clGeral
             objReader.Close()
             ReDim strArray(intFile)
             intFile = 0
-            objReader = New System.IO.StreamReader(Source)
+            objReader = New StreamReader(Source)
             Do While objReader.Peek <> -1
                 strArray(intFile) = objReader.ReadLine()
                 intFile = intFile + 1
