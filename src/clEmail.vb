@@ -7,11 +7,10 @@ Public Class clEmail
     Public Class StoredProcedure
         <SqlProcedure>
         Public Shared Sub spSendMail(recipients As String, subject As String, from As String, body As Object)
-            Dim MailTo = recipients
             Dim usertx = "ti@company.example"
             Dim passtx = "<password>"
 
-            Dim mail As New MailMessage(from, MailTo, subject, body)
+            Dim mail As New MailMessage(from, recipients, subject, body)
 
             Try
                 Dim client As New SmtpClient(If(Environment.GetEnvironmentVariable("TELDAFEN_SMTP"), "mail.company.example"), 587)
